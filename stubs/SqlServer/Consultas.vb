@@ -1,0 +1,135 @@
+' Part of the SQL Server stand-in (not the real server): the tables of its data file and an evaluator of just the
+' statements that ProcesoBelremex sends. It runs no T-SQL: the search batch of SQLXML.GENERACONSULTA is answered with
+' the stored rows of the table Disponibilidad for the hotels, or else the destination, that the batch names.
+Public Class Consultas
+
+    Private ReadOnly Datos As New DataSet()
+
+    Private Shared ReadOnly Opciones As RegexOptions = RegexOptions.IgnoreCase Or RegexOptions.Singleline
+    Private Shared ReadOnly SelectSimple As New Regex("^\s*select\s+(?<columnas>[\w.,\s]+?)\s+from\s+(?<tabla>\w+)(\s+inner\s+join\s+(?<tabla2>\w+)\s+on\s+(?<izquierda>[\w.]+)\s*=\s*(?<derecha>[\w.]+))?(\s+where\s+(?<donde>.+?))?\s*$", Opciones)
+    Private Shared ReadOnly UpdateSimple As New Regex("^\s*update\s+(?<tabla>\w+)\s+set\s+(?<columna>\w+)\s*=\s*getdate\(\)(\s+where\s+(?<donde>.+?))?\s*$", Opciones)
+    Private Shared ReadOnly Igualdad As New Regex("^\s*(?<columna>[\w.]+)\s*=\s*(@(?<parametro>\w+)|'(?<literal>(?:[^']|'')*)')\s*$", Opciones)
+    Private Shared ReadOnly Columnas As String() = {"CODIGOMUNICIPIO", "CODIGOPROVINCIA", "CODIGOZONA"}
+
+    Public Sub New(archivo As String)
+        Datos.ReadXml(archivo, XmlReadMode.ReadSchema)
+    End Sub
+
+    ''' <summary>Returns the result sets of a statement as DataTable(), or the count of the rows that an update set.</summary>
+    Public Function Ejecutar(texto As String, parametros As Dictionary(Of String, Object)) As Object
+        SyncLock Datos
+            If texto.TrimStart().StartsWith("DECLARE @DIA TABLE", StringComparison.OrdinalIgnoreCase) Then Return Busqueda(texto)
+            Dim m As Match = SelectSimple.Match(texto)
+            If m.Success Then Return New DataTable() {Seleccionar(m, parametros)}
+            m = UpdateSimple.Match(texto)
+            If m.Success Then Return Actualizar(m, parametros)
+            Throw New NotSupportedException("Sentencia no admitida por el sustituto de SQL Server: " & texto)
+        End SyncLock
+    End Function
+
+    Private Function Tabla(nombre As String) As DataTable
+        Dim resultado As DataTable = Datos.Tables(nombre)
+        If resultado Is Nothing Then Throw New ArgumentException("Tabla desconocida: " & nombre)
+        Return resultado
+    End Function
+
+    ''' <summary>select columns from a table, an optional inner join on one equality, where-equalities joined by and.</summary>
+    Private Function Seleccionar(m As Match, parametros As Dictionary(Of String, Object)) As DataTable
+        Dim tablas As New List(Of DataTable) From {Tabla(m.Groups("tabla").Value)}
+        Dim filas As List(Of DataRow()) = tablas(0).Rows.Cast(Of DataRow)().Select(Function(f) New DataRow() {f}).ToList()
+        If m.Groups("tabla2").Success Then
+            tablas.Add(Tabla(m.Groups("tabla2").Value))
+            filas = (From a In filas From b In tablas(1).Rows.Cast(Of DataRow)() Select New DataRow() {a(0), b}).ToList()
+            filas = filas.Where(Function(f) Iguales(Valor(tablas, f, m.Groups("izquierda").Value), Valor(tablas, f, m.Groups("derecha").Value))).ToList()
+        End If
+        Dim condiciones = LeerCondiciones(m.Groups("donde"), parametros)
+        Dim nombres As String() = m.Groups("columnas").Value.Split(","c).Select(Function(c) c.Trim()).ToArray()
+        Dim resultado As New DataTable()
+        For Each nombre As String In nombres
+            resultado.Columns.Add(nombre.Split("."c).Last(), Columna(tablas, nombre, 0).DataType)
+        Next
+        For Each f As DataRow() In filas.Where(Function(fila) condiciones.All(Function(c) Iguales(Valor(tablas, fila, c.Key), c.Value)))
+            resultado.Rows.Add(nombres.Select(Function(n) Valor(tablas, f, n)).ToArray())
+        Next
+        Return resultado
+    End Function
+
+    ''' <summary>update a table set a column=getdate() where equalities.</summary>
+    Private Function Actualizar(m As Match, parametros As Dictionary(Of String, Object)) As Integer
+        Dim tablas As New List(Of DataTable) From {Tabla(m.Groups("tabla").Value)}
+        Dim condiciones = LeerCondiciones(m.Groups("donde"), parametros)
+        Dim cuenta As Integer = 0
+        For Each fila As DataRow In tablas(0).Rows
+            If condiciones.All(Function(c) Iguales(Valor(tablas, {fila}, c.Key), c.Value)) Then
+                fila(Columna(tablas, m.Groups("columna").Value, 0)) = DateTime.Now
+                cuenta += 1
+            End If
+        Next
+        Return cuenta
+    End Function
+
+    ''' <summary>The search batch: NOCHEEXTRA false first and NOCHEEXTRA true second, as its two closing SELECTs.</summary>
+    Private Function Busqueda(texto As String) As DataTable()
+        Dim disponibilidad As DataTable = Tabla("Disponibilidad")
+        Dim hoteles As List(Of String) = Nombrados(texto, "(?<![\w.])codigo='((?:[^']|'')*)'")
+        Dim elegidas As IEnumerable(Of DataRow)
+        If hoteles.Count > 0 Then
+            elegidas = disponibilidad.Select("", "CODIGOALOJAMIENTO, TIPOHABITACION, ORDEN").Where(Function(f) hoteles.Contains(CStr(f("CODIGOALOJAMIENTO")), StringComparer.OrdinalIgnoreCase))
+        Else
+            elegidas = disponibilidad.Select("", "CODIGOALOJAMIENTO, TIPOHABITACION, ORDEN").Where(Function(f) Columnas.Any(Function(c) Nombrados(texto, c & "='((?:[^']|'')*)'").Contains(CStr(f(c)), StringComparer.OrdinalIgnoreCase)))
+        End If
+        Dim resultado As DataTable() = {disponibilidad.Clone(), disponibilidad.Clone()}
+        For Each fila As DataRow In elegidas
+            resultado(If(CBool(fila("NOCHEEXTRA")), 1, 0)).ImportRow(fila)
+        Next
+        Return resultado
+    End Function
+
+    Private Shared Function Nombrados(texto As String, patron As String) As List(Of String)
+        Return Regex.Matches(texto, patron).Cast(Of Match)().Select(Function(m) m.Groups(1).Value.Replace("''", "'")).ToList()
+    End Function
+
+    ''' <summary>The where-equalities: column and value, against @parameters or quoted literals.</summary>
+    Private Shared Function LeerCondiciones(donde As Group, parametros As Dictionary(Of String, Object)) As List(Of KeyValuePair(Of String, Object))
+        Dim resultado As New List(Of KeyValuePair(Of String, Object))
+        If Not donde.Success Then Return resultado
+        For Each parte As String In Regex.Split(donde.Value, "\s+and\s+", RegexOptions.IgnoreCase)
+            Dim m As Match = Igualdad.Match(parte)
+            If Not m.Success Then Throw New NotSupportedException("Condición no admitida: " & parte)
+            Dim valor As Object = Nothing
+            If m.Groups("parametro").Success Then
+                If Not parametros.TryGetValue("@" & m.Groups("parametro").Value, valor) Then Throw New ArgumentException("Falta el parámetro @" & m.Groups("parametro").Value)
+            Else
+                valor = m.Groups("literal").Value.Replace("''", "'")
+            End If
+            resultado.Add(New KeyValuePair(Of String, Object)(m.Groups("columna").Value, valor))
+        Next
+        Return resultado
+    End Function
+
+    ''' <summary>A column named with or without its table, looked for in the tables of the statement, without case.</summary>
+    Private Shared Function Columna(tablas As List(Of DataTable), nombre As String, ByRef indice As Integer) As DataColumn
+        Dim partes As String() = nombre.Split("."c)
+        For i As Integer = 0 To tablas.Count - 1
+            If partes.Length > 1 AndAlso Not String.Equals(tablas(i).TableName, partes(0), StringComparison.OrdinalIgnoreCase) Then Continue For
+            If tablas(i).Columns.Contains(partes.Last()) Then
+                indice = i
+                Return tablas(i).Columns(partes.Last())
+            End If
+        Next
+        Throw New ArgumentException("Columna desconocida: " & nombre)
+    End Function
+
+    Private Shared Function Valor(tablas As List(Of DataTable), fila As DataRow(), nombre As String) As Object
+        Dim indice As Integer
+        Dim c As DataColumn = Columna(tablas, nombre, indice)
+        Return fila(indice)(c)
+    End Function
+
+    ''' <summary>Equality as SQL Server compares text: without case; NULL equals nothing.</summary>
+    Private Shared Function Iguales(a As Object, b As Object) As Boolean
+        If a Is DBNull.Value OrElse b Is DBNull.Value OrElse a Is Nothing OrElse b Is Nothing Then Return False
+        Return String.Equals(Convert.ToString(a, CultureInfo.InvariantCulture), Convert.ToString(b, CultureInfo.InvariantCulture), StringComparison.OrdinalIgnoreCase)
+    End Function
+
+End Class
