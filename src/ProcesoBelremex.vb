@@ -737,16 +737,16 @@ Public Class ProcesoBelremex
 
                     If Not ROW("TIPOA") Then
 
-                        Me.DsOcupacion.Tables("Ocupacion1").DefaultView.RowFilter = "CodigoPaquete='" & ROW("codigopaquete") & "' and TipoHabitacion='" & ROW("TipoHabitacion") & "' and Pension='" & ROW("Pension") & "'"
+                        Me.DsOcupacion.Tables("Ocupacion11").DefaultView.RowFilter = "CodigoPaquete='" & ROW("codigopaquete") & "' and TipoHabitacion='" & ROW("TipoHabitacion") & "' and Pension='" & ROW("Pension") & "'"
                     Else
-                        Me.DsOcupacion.Tables("Ocupacion1").DefaultView.RowFilter = "CodigoPaquete='" & ROW("codigopaquete") & "' and TipoHabitacion='" & ROW("Capacidad") & "' and Pension='" & ROW("Pension") & "'"
+                        Me.DsOcupacion.Tables("Ocupacion11").DefaultView.RowFilter = "CodigoPaquete='" & ROW("codigopaquete") & "' and TipoHabitacion='" & ROW("Capacidad") & "' and Pension='" & ROW("Pension") & "'"
                     End If
 
-                    If Me.DsOcupacion.Tables("Ocupacion1").DefaultView.Count > 0 Then
+                    If Me.DsOcupacion.Tables("Ocupacion11").DefaultView.Count > 0 Then
                         Dim ROW2 As DataRow
 
-                        For I As Integer = 0 To Me.DsOcupacion.Tables("Ocupacion1").DefaultView.Count - 1
-                            ROW2 = Me.DsOcupacion.Tables("Ocupacion1").DefaultView.Item(I).Row
+                        For I As Integer = 0 To Me.DsOcupacion.Tables("Ocupacion11").DefaultView.Count - 1
+                            ROW2 = Me.DsOcupacion.Tables("Ocupacion11").DefaultView.Item(I).Row
                             OBA.Append("<Habitacion>")
 
                             If Not ROW("TipoA") Then
@@ -1002,16 +1002,16 @@ Public Class ProcesoBelremex
 
 
                                         If Not HOT("TIPOA") Then
-                                            Me.DsOcupacion.Tables("Ocupacion2").DefaultView.RowFilter = "CodigoPaquete='" & HOT("codigopaquete") & "' and TipoHabitacion='" & HOT("TipoHabitacion") & "' and Pension='" & HOT("Pension") & "'"
+                                            Me.DsOcupacion.Tables("Ocupacion21").DefaultView.RowFilter = "CodigoPaquete='" & HOT("codigopaquete") & "' and TipoHabitacion='" & HOT("TipoHabitacion") & "' and Pension='" & HOT("Pension") & "'"
                                         Else
-                                            Me.DsOcupacion.Tables("Ocupacion2").DefaultView.RowFilter = "CodigoPaquete='" & HOT("codigopaquete") & "' and TipoHabitacion='" & HOT("Capacidad") & "' and Pension='" & HOT("Pension") & "'"
+                                            Me.DsOcupacion.Tables("Ocupacion21").DefaultView.RowFilter = "CodigoPaquete='" & HOT("codigopaquete") & "' and TipoHabitacion='" & HOT("Capacidad") & "' and Pension='" & HOT("Pension") & "'"
                                         End If
 
-                                        If Me.DsOcupacion.Tables("Ocupacion2").DefaultView.Count > 0 Then
+                                        If Me.DsOcupacion.Tables("Ocupacion21").DefaultView.Count > 0 Then
                                             Dim ROW2 As DataRow
 
-                                            For J As Integer = 0 To Me.DsOcupacion.Tables("Ocupacion2").DefaultView.Count - 1
-                                                ROW2 = Me.DsOcupacion.Tables("Ocupacion2").DefaultView.Item(J).Row
+                                            For J As Integer = 0 To Me.DsOcupacion.Tables("Ocupacion21").DefaultView.Count - 1
+                                                ROW2 = Me.DsOcupacion.Tables("Ocupacion21").DefaultView.Item(J).Row
 
                                                 OBA2.Append("<Habitacion>")
 
@@ -1246,6 +1246,8 @@ Public Class ProcesoBelremex
             If LoginAgencia() = True Then
                 If RealizaBusqueda() = True Then
                     SB = GeneraRespuesta()
+                Else
+                    FALLOHACER = True
                 End If
             Else
                 FALLOHACER = True

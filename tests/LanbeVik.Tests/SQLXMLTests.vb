@@ -1,7 +1,7 @@
 Public Class SQLXMLTests
 
     Public Sub New()
-        PonerEspanol()
+        Llamador.PonerCultura()
     End Sub
 
     Private Shared Function Lista(ParamArray valores() As String) As Collection
