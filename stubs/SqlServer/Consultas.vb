@@ -72,11 +72,12 @@ Public Class Consultas
     Private Function Busqueda(texto As String) As DataTable()
         Dim disponibilidad As DataTable = Tabla("Disponibilidad")
         Dim hoteles As List(Of String) = Nombrados(texto, "(?<![\w.])codigo='((?:[^']|'')*)'")
-        Dim elegidas As IEnumerable(Of DataRow)
+        Dim destinos As Dictionary(Of String, List(Of String)) = Columnas.ToDictionary(Function(c) c, Function(c) Nombrados(texto, c & "='((?:[^']|'')*)'"))
+        Dim elegidas As IEnumerable(Of DataRow) = disponibilidad.Select("", "CODIGOALOJAMIENTO, TIPOHABITACION, ORDEN")
         If hoteles.Count > 0 Then
-            elegidas = disponibilidad.Select("", "CODIGOALOJAMIENTO, TIPOHABITACION, ORDEN").Where(Function(f) hoteles.Contains(CStr(f("CODIGOALOJAMIENTO")), StringComparer.OrdinalIgnoreCase))
+            elegidas = elegidas.Where(Function(f) hoteles.Contains(CStr(f("CODIGOALOJAMIENTO")), StringComparer.OrdinalIgnoreCase))
         Else
-            elegidas = disponibilidad.Select("", "CODIGOALOJAMIENTO, TIPOHABITACION, ORDEN").Where(Function(f) Columnas.Any(Function(c) Nombrados(texto, c & "='((?:[^']|'')*)'").Contains(CStr(f(c)), StringComparer.OrdinalIgnoreCase)))
+            elegidas = elegidas.Where(Function(f) Columnas.Any(Function(c) destinos(c).Contains(CStr(f(c)), StringComparer.OrdinalIgnoreCase)))
         End If
         Dim resultado As DataTable() = {disponibilidad.Clone(), disponibilidad.Clone()}
         For Each fila As DataRow In elegidas
