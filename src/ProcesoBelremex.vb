@@ -992,8 +992,8 @@ Public Class ProcesoBelremex
                                             OBA2.Append("</ListadoIncidencias>")
                                         End If
 
-                                        If ROW("NoReembolsable") Is DBNull.Value = False Then
-                                            OBA2.Append("<NoReembolsable>" & ROW("Noreembolsable") & "</NoReembolsable>")
+                                        If HOT("NoReembolsable") Is DBNull.Value = False Then
+                                            OBA2.Append("<NoReembolsable>" & HOT("Noreembolsable") & "</NoReembolsable>")
                                         End If
 
                                         OBA2.Append("</Habitacion>")
@@ -1089,8 +1089,8 @@ Public Class ProcesoBelremex
                                                 End If
 
 
-                                                If ROW("NoReembolsable") Is DBNull.Value = False Then
-                                                    OBA2.Append("<NoReembolsable>" & ROW("Noreembolsable") & "</NoReembolsable>")
+                                                If HOT("NoReembolsable") Is DBNull.Value = False Then
+                                                    OBA2.Append("<NoReembolsable>" & HOT("Noreembolsable") & "</NoReembolsable>")
                                                 End If
 
 
@@ -1175,8 +1175,8 @@ Public Class ProcesoBelremex
                                                 OBA2.Append("</DatosPaquete>")
                                             End If
 
-                                            If ROW("NoReembolsable") Is DBNull.Value = False Then
-                                                OBA2.Append("<NoReembolsable>" & ROW("Noreembolsable") & "</NoReembolsable>")
+                                            If HOT("NoReembolsable") Is DBNull.Value = False Then
+                                                OBA2.Append("<NoReembolsable>" & HOT("Noreembolsable") & "</NoReembolsable>")
                                             End If
                                             OBA2.Append("</Habitacion>")
                                         End If

@@ -79,6 +79,7 @@ Public Class ProcesoBelremexTests
             Assert.NotEmpty(listados(1).Elements("Habitacion"))
         Next
         Dim segunda = Habitaciones(hoteles("H1").Elements("ListadoOcupaciones")(1))
+        Assert.Equal("True", segunda("K2").Element("NoReembolsable").Value)
         Assert.Equal("260.75", segunda("K4").Element("Precio").Value)
         Assert.Equal("2 Noche(s) de Escapada en Doble + 1 Noche(s) de Alojamiento en PC", segunda("K4").Element("Descripcion").Value)
     End Sub
