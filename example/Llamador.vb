@@ -1,4 +1,4 @@
-' The caller's part: LANBEVIK_SERVIDOR=127.0.0.1,14330 dotnet run --project example -- example/Peticion.xml
+' El llamador: LANBEVIK_SERVIDOR=127.0.0.1,14330 dotnet run --project example -- example/Peticion.xml
 Public Module Llamador
 
     Sub Main(args As String())
@@ -12,14 +12,14 @@ Public Module Llamador
         Console.WriteLine(New ProcesoBelremex().ObtenerRespuesta(File.ReadAllText(args(0))))
     End Sub
 
-    ''' <summary>The es-ES culture that the library assumes: dd/mm/yyyy dates, Spanish weekday names, decimal comma.</summary>
+    ''' <summary>La cultura es-ES que supone la biblioteca: fechas dd/mm/yyyy, días en español, coma decimal.</summary>
     Public Sub PonerCultura()
         Dim cultura As New CultureInfo("es-ES")
         cultura.DateTimeFormat.ShortDatePattern = "dd/MM/yyyy"
         CultureInfo.CurrentCulture = cultura
     End Sub
 
-    ''' <summary>Points both shared connection strings at the given server, replacing only their Data Source.</summary>
+    ''' <summary>Apunta las dos cadenas de conexión compartidas al servidor dado; solo cambia su Data Source.</summary>
     Public Sub ApuntarA(servidor As String)
         ProcesoBelremex.cad_conexion_produccion = New SqlConnectionStringBuilder(ProcesoBelremex.cad_conexion_produccion) With {.DataSource = servidor}.ConnectionString
         ProcesoBelremex.cad_conexion_servidor0 = New SqlConnectionStringBuilder(ProcesoBelremex.cad_conexion_servidor0) With {.DataSource = servidor}.ConnectionString

@@ -1,6 +1,6 @@
-' Part of the SQL Server stand-in (not the real server): the tables of its data file and an evaluator of just the
-' statements that ProcesoBelremex sends. It runs no T-SQL: the search batch of SQLXML.GENERACONSULTA is answered with
-' the stored rows of the table Disponibilidad for the hotels, or else the destination, that the batch names.
+' Parte del sustituto de SQL Server (no el servidor real): las tablas de su archivo de datos y un evaluador solo de
+' las sentencias que envía ProcesoBelremex. No ejecuta T-SQL: al lote de búsqueda de SQLXML.GENERACONSULTA responde
+' con las filas guardadas en Disponibilidad para los hoteles, o si no el destino, que nombra el lote.
 Public Class Consultas
 
     Private ReadOnly Datos As New DataSet()
@@ -15,7 +15,7 @@ Public Class Consultas
         Datos.ReadXml(archivo, XmlReadMode.ReadSchema)
     End Sub
 
-    ''' <summary>Returns the result sets of a statement as DataTable(), or the count of the rows that an update set.</summary>
+    ''' <summary>Devuelve los resultados de una sentencia como DataTable(), o cuántas filas cambió un update.</summary>
     Public Function Ejecutar(texto As String, parametros As Dictionary(Of String, Object)) As Object
         SyncLock Datos
             If texto.TrimStart().StartsWith("DECLARE @DIA TABLE", StringComparison.OrdinalIgnoreCase) Then Return Busqueda(texto)
@@ -33,7 +33,7 @@ Public Class Consultas
         Return resultado
     End Function
 
-    ''' <summary>select columns from a table, an optional inner join on one equality, where-equalities joined by and.</summary>
+    ''' <summary>select columnas from tabla, inner join opcional sobre una igualdad, igualdades where unidas por and.</summary>
     Private Function Seleccionar(m As Match, parametros As Dictionary(Of String, Object)) As DataTable
         Dim tablas As New List(Of DataTable) From {Tabla(m.Groups("tabla").Value)}
         Dim filas As List(Of DataRow()) = tablas(0).Rows.Cast(Of DataRow)().Select(Function(f) New DataRow() {f}).ToList()
@@ -54,7 +54,7 @@ Public Class Consultas
         Return resultado
     End Function
 
-    ''' <summary>update a table set a column=getdate() where equalities.</summary>
+    ''' <summary>update de tabla set columna=getdate() where igualdades.</summary>
     Private Function Actualizar(m As Match, parametros As Dictionary(Of String, Object)) As Integer
         Dim tablas As New List(Of DataTable) From {Tabla(m.Groups("tabla").Value)}
         Dim condiciones = LeerCondiciones(m.Groups("donde"), parametros)
@@ -68,7 +68,7 @@ Public Class Consultas
         Return cuenta
     End Function
 
-    ''' <summary>The search batch: NOCHEEXTRA false first and NOCHEEXTRA true second, as its two closing SELECTs.</summary>
+    ''' <summary>Lote de búsqueda: primero NOCHEEXTRA false, luego NOCHEEXTRA true, como sus dos SELECT finales.</summary>
     Private Function Busqueda(texto As String) As DataTable()
         Dim disponibilidad As DataTable = Tabla("Disponibilidad")
         Dim hoteles As List(Of String) = Nombrados(texto, "(?<![\w.])codigo='((?:[^']|'')*)'")
@@ -90,7 +90,7 @@ Public Class Consultas
         Return Regex.Matches(texto, patron).Cast(Of Match)().Select(Function(m) m.Groups(1).Value.Replace("''", "'")).ToList()
     End Function
 
-    ''' <summary>The where-equalities: column and value, against @parameters or quoted literals.</summary>
+    ''' <summary>Igualdades where: columna y valor, con @parámetros o literales entre comillas.</summary>
     Private Shared Function LeerCondiciones(donde As Group, parametros As Dictionary(Of String, Object)) As List(Of KeyValuePair(Of String, Object))
         Dim resultado As New List(Of KeyValuePair(Of String, Object))
         If Not donde.Success Then Return resultado
@@ -108,7 +108,7 @@ Public Class Consultas
         Return resultado
     End Function
 
-    ''' <summary>A column named with or without its table, looked for in the tables of the statement, without case.</summary>
+    ''' <summary>Una columna nombrada con o sin su tabla, buscada en las tablas de la sentencia, sin mayúsculas.</summary>
     Private Shared Function Columna(tablas As List(Of DataTable), nombre As String, ByRef indice As Integer) As DataColumn
         Dim partes As String() = nombre.Split("."c)
         For i As Integer = 0 To tablas.Count - 1
@@ -127,7 +127,7 @@ Public Class Consultas
         Return fila(indice)(c)
     End Function
 
-    ''' <summary>Equality as SQL Server compares text: without case; NULL equals nothing.</summary>
+    ''' <summary>Igualdad de texto de SQL Server: sin mayúsculas; NULL no iguala a nada.</summary>
     Private Shared Function Iguales(a As Object, b As Object) As Boolean
         If a Is DBNull.Value OrElse b Is DBNull.Value OrElse a Is Nothing OrElse b Is Nothing Then Return False
         Return String.Equals(Convert.ToString(a, CultureInfo.InvariantCulture), Convert.ToString(b, CultureInfo.InvariantCulture), StringComparison.OrdinalIgnoreCase)

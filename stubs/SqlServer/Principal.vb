@@ -1,4 +1,4 @@
-' Start of the SQL Server stand-in (not the real server): dotnet run --project stubs/SqlServer [port, default 14330]
+' Arranque del sustituto de SQL Server (no el servidor real): dotnet run --project stubs/SqlServer [puerto, 14330]
 Module Principal
 
     Sub Main(args As String())

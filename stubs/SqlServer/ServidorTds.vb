@@ -1,9 +1,9 @@
-' Stand-in for Microsoft SQL Server (not the real server, no TLS, no authentication: any login is accepted).
-' It speaks just enough TDS on 127.0.0.1 for System.Data.SqlClient to log in and run the statements that
-' ProcesoBelremex sends; Consultas answers them from the tables of its data file. Both catalogs share those tables.
+' Sustituto de Microsoft SQL Server (no el servidor real; sin TLS ni autenticación: acepta cualquier login).
+' Habla en 127.0.0.1 lo justo de TDS para que System.Data.SqlClient entre y ejecute las sentencias que envía
+' ProcesoBelremex; Consultas las responde con las tablas de su archivo de datos, comunes a ambos catálogos.
 Public Class ServidorTds
 
-    ''' <summary>Collation bytes (Latin1_General, case-insensitive) that the client needs before it sends NVARCHAR.</summary>
+    ''' <summary>Intercalación (Latin1_General, sin mayúsculas) que el cliente necesita antes de enviar NVARCHAR.</summary>
     Private Shared ReadOnly Colacion As Byte() = {&H9, &H4, &HD0, &H0, &H34}
 
     Private ReadOnly Escucha As TcpListener
@@ -15,7 +15,7 @@ Public Class ServidorTds
         Escucha.Start()
     End Sub
 
-    ''' <summary>Starts the stand-in on the given port with the given data file; it serves from background threads.</summary>
+    ''' <summary>Arranca el sustituto en el puerto y con el archivo de datos dados; atiende desde hilos de fondo.</summary>
     Public Shared Function Iniciar(puerto As Integer, archivoDatos As String) As ServidorTds
         Dim servidor As New ServidorTds(puerto, archivoDatos)
         Dim hilo As New Thread(AddressOf servidor.Aceptar) With {.IsBackground = True}
@@ -46,12 +46,12 @@ Public Class ServidorTds
                     End Select
                 Loop
             Catch ex As IOException
-                ' the client closed the connection
+                ' el cliente cerró la conexión
             End Try
         End Using
     End Sub
 
-    ''' <summary>Reads one message, which may span several packets (status bit 0x01 marks the last one).</summary>
+    ''' <summary>Lee un mensaje, quizá en varios paquetes (el bit de estado 0x01 marca el último).</summary>
     Private Shared Function LeerMensaje(red As Stream, ByRef tipo As Byte) As Byte()
         Dim mensaje As New MemoryStream()
         Dim cabecera(7) As Byte
@@ -65,7 +65,7 @@ Public Class ServidorTds
         Return mensaje.ToArray()
     End Function
 
-    ''' <summary>Sends a reply in packets of at most 4096 bytes, type 0x04, the last one with status 0x01.</summary>
+    ''' <summary>Manda la respuesta en paquetes de hasta 4096 bytes, tipo 0x04, el último con estado 0x01.</summary>
     Private Shared Sub Enviar(red As Stream, datos As Byte())
         Dim posicion As Integer = 0
         Dim numero As Integer = 1
@@ -87,7 +87,7 @@ Public Class ServidorTds
     End Sub
 
     Private Shared Function PreLogin() As Byte()
-        ' option table (token, big-endian offset, big-endian length), 0xFF, then VERSION, ENCRYPTION (not supported),
+        ' tabla de opciones (token, posición y longitud big-endian), 0xFF, luego VERSION, ENCRYPTION (no admitido),
         ' INSTOPT, THREADID, MARS
         Return New Byte() {0, 0, 26, 0, 6, 1, 0, 32, 0, 1, 2, 0, 33, 0, 1, 3, 0, 34, 0, 4, 4, 0, 38, 0, 1, &HFF,
                            &HF, 0, 7, &HD0, 0, 0, 2, 0, 0, 0, 0, 0, 0}
@@ -105,7 +105,7 @@ Public Class ServidorTds
         Return w.Bytes()
     End Function
 
-    ''' <summary>Answers a SQL batch, or an RPC call of sp_executesql (statement, declarations, then named values).</summary>
+    ''' <summary>Responde un lote SQL o un RPC a sp_executesql: sentencia, declaraciones, luego valores nombrados.</summary>
     Private Function Responder(mensaje As Byte(), esRpc As Boolean) As Byte()
         Dim w As New Tokens()
         Dim tokenFin As Byte = If(esRpc, CByte(&HFF), CByte(&HFD))
@@ -116,12 +116,12 @@ Public Class ServidorTds
             r.BaseStream.Position = r.ReadInt32() ' ALL_HEADERS
             If esRpc Then
                 If r.ReadUInt16() <> &HFFFF Then Throw New NotSupportedException("RPC por nombre")
-                r.ReadUInt16() ' proc id
-                r.ReadUInt16() ' option flags
+                r.ReadUInt16() ' id proc
+                r.ReadUInt16() ' opciones
                 Dim valores As New List(Of Object)
                 While r.BaseStream.Position < r.BaseStream.Length
                     Dim nombre As String = Encoding.Unicode.GetString(r.ReadBytes(r.ReadByte() * 2))
-                    r.ReadByte() ' status
+                    r.ReadByte() ' estado
                     Dim valor As Object = LeerNVarchar(r)
                     If nombre = "" Then valores.Add(valor) Else parametros(nombre) = valor
                 End While
@@ -151,12 +151,12 @@ Public Class ServidorTds
         Return w.Bytes()
     End Function
 
-    ''' <summary>Reads an NVARCHAR parameter: type info, then a 2-byte length, or PLP chunks when the maximum is 0xFFFF.</summary>
+    ''' <summary>Lee un parámetro NVARCHAR: tipo, luego una longitud de 2 bytes, o trozos PLP si el máximo es 0xFFFF.</summary>
     Private Shared Function LeerNVarchar(r As BinaryReader) As Object
         Dim tipo As Byte = r.ReadByte()
         If tipo <> &HE7 Then Throw New NotSupportedException("Tipo de parámetro no admitido: " & tipo)
         Dim maximo As Integer = r.ReadUInt16()
-        r.ReadBytes(5) ' collation
+        r.ReadBytes(5) ' colación
         If maximo <> &HFFFF Then
             Dim largo As Integer = r.ReadUInt16()
             If largo = &HFFFF Then Return DBNull.Value
@@ -172,7 +172,7 @@ Public Class ServidorTds
         Return Encoding.Unicode.GetString(datos.ToArray())
     End Function
 
-    ''' <summary>COLMETADATA and one ROW per row: bit as BITN, float as FLTN, int as INTN, the rest as NVARCHAR.</summary>
+    ''' <summary>COLMETADATA y un ROW por fila: bit en BITN, float en FLTN, int en INTN, lo demás en NVARCHAR.</summary>
     Private Shared Sub EscribirTabla(w As Tokens, tabla As DataTable)
         w.Write(CByte(&H81)) : w.Write(CShort(tabla.Columns.Count))
         For Each columna As DataColumn In tabla.Columns
@@ -206,7 +206,7 @@ Public Class ServidorTds
         Next
     End Sub
 
-    ''' <summary>Writes the tokens of a reply, little-endian.</summary>
+    ''' <summary>Escribe tokens de respuesta, little-endian.</summary>
     Private Class Tokens
         Inherits BinaryWriter
 
@@ -222,18 +222,18 @@ Public Class ServidorTds
             Write(CByte(texto.Length)) : Write(Encoding.Unicode.GetBytes(texto))
         End Sub
 
-        ''' <summary>ENVCHANGE with a new and an old B_VARCHAR value.</summary>
+        ''' <summary>ENVCHANGE con valores B_VARCHAR nuevo y viejo.</summary>
         Public Sub CambioEntorno(tipo As Byte, nuevo As String, viejo As String)
             Write(CByte(&HE3)) : Write(CShort(3 + (nuevo.Length + viejo.Length) * 2)) : Write(tipo)
             BVarchar(nuevo) : BVarchar(viejo)
         End Sub
 
-        ''' <summary>DONE, DONEINPROC or DONEPROC: status, current command, row count.</summary>
+        ''' <summary>DONE, DONEINPROC o DONEPROC: estado, orden actual, filas.</summary>
         Public Sub Fin(token As Byte, estado As Short, filas As Long)
             Write(token) : Write(estado) : Write(CShort(0)) : Write(filas)
         End Sub
 
-        ''' <summary>ERROR token, class 16, so that the client raises a SqlException.</summary>
+        ''' <summary>Token ERROR, clase 16, para que el cliente lance SqlException.</summary>
         Public Sub Fallo(mensaje As String)
             Write(CByte(&HAA)) : Write(CShort(4 + 1 + 1 + 2 + mensaje.Length * 2 + 1 + 1 + 4))
             Write(50000I) : Write(CByte(1)) : Write(CByte(16))

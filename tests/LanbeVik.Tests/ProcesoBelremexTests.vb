@@ -2,7 +2,7 @@ Public Class ProcesoBelremexTests
 
     Private Shared ReadOnly Servidor As String = IniciarSustituto()
 
-    ''' <summary>Starts the SQL Server stand-in in this process, on a free port, with its data file.</summary>
+    ''' <summary>Arranca en este proceso el sustituto de SQL Server, puerto libre, con sus datos.</summary>
     Private Shared Function IniciarSustituto() As String
         Dim libre As New TcpListener(IPAddress.Loopback, 0)
         libre.Start()
@@ -17,7 +17,7 @@ Public Class ProcesoBelremexTests
         Llamador.ApuntarA(Servidor)
     End Sub
 
-    ''' <summary>The example's request, changed by the test, answered by ObtenerRespuesta.</summary>
+    ''' <summary>Petición del ejemplo, cambiada por la prueba; la responde ObtenerRespuesta.</summary>
     Private Shared Function Responder(Optional cambiar As Action(Of XElement) = Nothing) As String
         Dim peticion As XElement = XElement.Load(Path.Combine(AppContext.BaseDirectory, "Peticion.xml"))
         If cambiar IsNot Nothing Then cambiar(peticion)
@@ -45,7 +45,7 @@ Public Class ProcesoBelremexTests
         Dim incidencia As XElement = h1("K1").Element("ListadoIncidencias").Element("Incidencia")
         Assert.Equal({"01/06/2026", "30/06/2026", "Piscina cerrada"}, incidencia.Elements().Select(Function(e) e.Value))
         Assert.Equal("True", h1("K2").Element("NoReembolsable").Value)
-        ' the package room: the package plus its extra-night row, with that row's Clave and PENSIONEXTRA
+        ' habitación de paquete: el paquete y su fila de noche extra con la Clave y PENSIONEXTRA de esta
         Assert.False(h1.ContainsKey("K3"))
         Assert.Equal("260.75", h1("K4").Element("Precio").Value)
         Assert.Equal("230", h1("K4").Element("PVPminimo").Value)
