@@ -606,6 +606,7 @@ Public Class ProcesoBelremex
                     OBA = New StringBuilder
                     OBA2 = New StringBuilder
                     PAXES = False
+                    DOBLEOCUPACION = False
                 End If
 
                 'Se genera la cabecera de ITEM
@@ -652,15 +653,15 @@ Public Class ProcesoBelremex
                 Me.SEGUNDAOCUPACIONLISTA = False
             End If
 
-            If ((CInt(Me.OC1_AdultosTMP) + CInt(Me.OC1_Individual) + CInt(Me.OC1_Pax3) + CInt(Me.OC1_Pax4) + CInt(Me.OC1_Ninos)) > 4 And Not CBool(ROW("TipoA"))) Then
+            If ((CInt(Me.OC1_AdultosTMP) + CInt(Me.OC1_Individual) + CInt(Me.OC1_Pax3) + CInt(Me.OC1_Pax4) + CInt(Me.OC1_NinosTMP)) > 4 And Not CBool(ROW("TipoA"))) Then
                 PAXES = False
             Else
                 PAXES = True
             End If
 
-            If Me.Ocupacion = 2 Then
+            If Me.Ocupacion = 2 And PAXES = True Then
 
-                If ((CInt(Me.OC2_AdultosTMP) + CInt(Me.OC2_Individual) + CInt(Me.OC2_Pax3) + CInt(Me.OC2_Pax4) + CInt(Me.OC2_Ninos)) > 4 And Not CBool(ROW("TipoA"))) Then
+                If ((CInt(Me.OC2_AdultosTMP) + CInt(Me.OC2_Individual) + CInt(Me.OC2_Pax3) + CInt(Me.OC2_Pax4) + CInt(Me.OC2_NinosTMP)) > 4 And Not CBool(ROW("TipoA"))) Then
                     PAXES = False
                 Else
                     PAXES = True
@@ -774,7 +775,7 @@ Public Class ProcesoBelremex
                             OBA.Append("<Clave>" & ROW2("Clave") & "</Clave>")
                             OBA.Append("<Descripcion><![CDATA[" & ROW("Duracion") & " Noche(s) de " & CStr(ROW("Nombre")).Replace("Flash", "").Replace("FLASH", "") & " en " & ROW("NombreHabitacion") & " + " & ROW("Extra") & " Noche(s) de Alojamiento en " & ROW2("PENSIONEXTRA") & "]]></Descripcion>")
 
-                            If ROW("FLASH") Or ROW("TARIFAESPECIAL") Then
+                            If (ROW("FLASH") Or ROW("TARIFAESPECIAL")) And I = 0 Then
 
                                 If ROW("INCLUYE") <> "" Then
                                     ROW("OBSERVACIONES") = ROW("OBSERVACIONES") & vbCrLf & " Incluye: " & ROW("INCLUYE")
@@ -1039,7 +1040,7 @@ Public Class ProcesoBelremex
                                                 OBA2.Append("<Clave>" & ROW2("Clave") & "</Clave>")
                                                 OBA2.Append("<Descripcion><![CDATA[" & HOT("Duracion") & " Noche(s) de " & HOT("Nombre") & " en " & HOT("NombreHabitacion") & " + " & HOT("Extra") & " Noche(s) de Alojamiento en " & ROW2("PENSIONEXTRA") & "]]></Descripcion>")
 
-                                                If HOT("FLASH") Or HOT("TARIFAESPECIAL") Then
+                                                If (HOT("FLASH") Or HOT("TARIFAESPECIAL")) And J = 0 Then
 
                                                     If HOT("INCLUYE") <> "" Then
                                                         HOT("OBSERVACIONES") = HOT("OBSERVACIONES") & vbCrLf & " Incluye: " & HOT("INCLUYE")
@@ -1242,7 +1243,14 @@ Public Class ProcesoBelremex
 
         Dim FALLOHACER As Boolean = False
         Dim SB As New StringBuilder
-        If ObtenerInfoPeticion(Peticion) = True Then
+        Dim INFOCORRECTA As Boolean
+        Try
+            INFOCORRECTA = ObtenerInfoPeticion(Peticion)
+        Catch ex As Exception
+            'Una petición mal formada o incompleta no es correcta
+            Me.Fallo = Errores.PeticionIncorrecta
+        End Try
+        If INFOCORRECTA = True Then
             If LoginAgencia() = True Then
                 If RealizaBusqueda() = True Then
                     SB = GeneraRespuesta()

@@ -1,6 +1,7 @@
 ' Parte del sustituto de SQL Server (no el servidor real): las tablas de su archivo de datos y un evaluador solo de
 ' las sentencias que envía ProcesoBelremex. No ejecuta T-SQL: al lote de búsqueda de SQLXML.GENERACONSULTA responde
-' con las filas guardadas en Disponibilidad para los hoteles, o si no el destino, que nombra el lote.
+' con las filas guardadas en Disponibilidad para los hoteles, o si no el destino, que nombra el lote, y de los
+' apartamentos (TIPOA) solo los de MINIMOPAX no menor que las personas del lote, como su condición MINIMOPAX >=.
 Public Class Consultas
 
     Private ReadOnly Datos As New DataSet()
@@ -79,6 +80,8 @@ Public Class Consultas
         Else
             elegidas = elegidas.Where(Function(f) Columnas.Any(Function(c) destinos(c).Contains(CStr(f(c)), StringComparer.OrdinalIgnoreCase)))
         End If
+        Dim personas As Match = Regex.Match(texto, "MINIMOPAX\s*>=\s*(\d+)", RegexOptions.IgnoreCase)
+        If personas.Success Then elegidas = elegidas.Where(Function(f) Not CBool(f("TIPOA")) OrElse (f("MINIMOPAX") IsNot DBNull.Value AndAlso CInt(f("MINIMOPAX")) >= CInt(personas.Groups(1).Value)))
         Dim resultado As DataTable() = {disponibilidad.Clone(), disponibilidad.Clone()}
         For Each fila As DataRow In elegidas
             resultado(If(CBool(fila("NOCHEEXTRA")), 1, 0)).ImportRow(fila)

@@ -24,6 +24,11 @@ Public Class ProcesoBelremexTests
         Return New ProcesoBelremex().ObtenerRespuesta(peticion.ToString())
     End Function
 
+    ''' <summary>Un ListadoOcupacion de la petición: adultos y la edad de cada niño.</summary>
+    Private Shared Function Ocupacion(adultos As Integer, ParamArray edades As Integer()) As XElement
+        Return New XElement("ListadoOcupacion", New XElement("Ocupacion", New XElement("NumeroAdultos", adultos), New XElement("NumeroNinos", edades.Length), edades.Select(Function(e) New XElement("EdadNinos", e))))
+    End Function
+
     Private Shared Function Items(respuesta As String) As Dictionary(Of String, XElement)
         Return XElement.Parse(respuesta).Elements("Item").ToDictionary(Function(i) i.Element("CodigoAlojamiento").Value)
     End Function
@@ -54,6 +59,8 @@ Public Class ProcesoBelremexTests
         Assert.Equal("A", hoteles("H2").Descendants("Habitacion").Single().Element("Codigo").Value)
 
         Assert.Equal({"H2"}, Items(Responder(Sub(p) p.Descendants("Alojamiento").First().Remove())).Keys)
+        ' un adulto y tres niños son cuatro personas: caben en las habitaciones de H1, no en el apartamento de tres de H2
+        Assert.Equal({"H1"}, Items(Responder(Sub(p) p.Element("ListadoOcupacion").ReplaceWith(Ocupacion(1, 4, 6, 9)))).Keys)
     End Sub
 
     <Fact>
@@ -82,6 +89,13 @@ Public Class ProcesoBelremexTests
         Assert.Equal("True", segunda("K2").Element("NoReembolsable").Value)
         Assert.Equal("260.75", segunda("K4").Element("Precio").Value)
         Assert.Equal("2 Noche(s) de Escapada en Doble + 1 Noche(s) de Alojamiento en PC", segunda("K4").Element("Descripcion").Value)
+
+        ' la segunda ocupación no cabe en H2, que sale con la primera sola, como saldría si fuera el primer hotel
+        hoteles = Items(Responder(Sub(p) p.Add(Ocupacion(2, 5, 8))))
+        Assert.Equal(2, hoteles("H1").Elements("ListadoOcupaciones").Count())
+        Assert.Single(hoteles("H2").Elements("ListadoOcupaciones"))
+        ' cinco personas en la primera ocupación no caben en ninguna habitación de hotel, aunque quepa la segunda
+        Assert.Empty(XElement.Parse(Responder(Sub(p) p.Element("ListadoOcupacion").ReplaceWith(Ocupacion(4, 6), Ocupacion(2)))).Elements())
     End Sub
 
     <Theory>
