@@ -75,7 +75,7 @@ Public Class ProcesoBelremexTests
 
     <Fact>
     Public Sub DosOcupacionesUnaConNinoDanDosListadosEnCadaHotel()
-        Dim hoteles = Items(Responder(Sub(p) p.Add(XElement.Parse("<ListadoOcupacion><Ocupacion><NumeroAdultos>2</NumeroAdultos><NumeroNinos>1</NumeroNinos><EdadNinos>7</EdadNinos></Ocupacion></ListadoOcupacion>"))))
+        Dim hoteles = Items(Responder(Sub(p) p.Add(Ocupacion(2, 7))))
 
         Assert.Equal({"H1", "H2"}, hoteles.Keys)
         For Each hotel As XElement In hoteles.Values
