@@ -109,11 +109,6 @@ Public Class ProcesoBelremex
     ''' <remarks></remarks>
     Private ColOcupacion As New Collection
 
-    Private Codigoalojamiento As String = ""
-    Private Categoria As String = ""
-    Private CodigoPension As String = ""
-    Private Caracteristica As String = ""
-    Private TipoAlojamiento As String = ""
     Private OC1_Adultos As String = "0"
     Private OC1_Ninos As String = "0"
     Private OC1_Individual As String = "0"
@@ -189,7 +184,6 @@ Public Class ProcesoBelremex
     ''' <remarks></remarks>
     Private Function ObtenerInfoPeticion(ByVal Peticion As String) As Boolean
 
-        Dim SB As New StringBuilder
         Dim OC As XPath.XPathNodeIterator
         Dim XML As New Xml.XmlDocument
 
@@ -199,22 +193,20 @@ Public Class ProcesoBelremex
         Dim Nav As XPath.XPathNavigator = XML.CreateNavigator
 
         'Creo los objetos de navegación
-        Dim Req1 As XPath.XPathNodeIterator
-        Dim Req2 As XPath.XPathNodeIterator
-        Dim Req3 As XPath.XPathNodeIterator
-        Dim Req4 As XPath.XPathNodeIterator
-        Dim Req5 As XPath.XPathNodeIterator
-        Dim Req6 As XPath.XPathNodeIterator
-        Dim ReqOc As XPath.XPathNodeIterator
+        Dim ReqPeticion As XPath.XPathNodeIterator
+        Dim ReqAlojamientos As XPath.XPathNodeIterator
+        Dim ReqCategorias As XPath.XPathNodeIterator
+        Dim ReqPensiones As XPath.XPathNodeIterator
+        Dim ReqCaracteristicas As XPath.XPathNodeIterator
+        Dim ReqTiposAlojamiento As XPath.XPathNodeIterator
 
         'Relleno los objetos de navegación con la info del Xml
-        Req1 = Nav.Select("/BelreMex_BusquedaFecha")
-        Req2 = Nav.Select("/BelreMex_BusquedaFecha/CodigosAlojamiento/Alojamiento")
-        Req3 = Nav.Select("/BelreMex_BusquedaFecha/ListadoCategorias/CodigoCategoria")
-        Req4 = Nav.Select("/BelreMex_BusquedaFecha/ListadoTiposPension/CodigoTipoPension")
-        Req5 = Nav.Select("/BelreMex_BusquedaFecha/ListadoCaracteristicas/CodigoCaracteristica")
-        Req6 = Nav.Select("/BelreMex_BusquedaFecha/ListadoTiposAlojamiento/CodigoTipoAlojamiento")
-        ReqOc = Nav.Select("/BelreMex_BusquedaFecha/ListadoOcupacion/Ocupacion")
+        ReqPeticion = Nav.Select("/BelreMex_BusquedaFecha")
+        ReqAlojamientos = Nav.Select("/BelreMex_BusquedaFecha/CodigosAlojamiento/Alojamiento")
+        ReqCategorias = Nav.Select("/BelreMex_BusquedaFecha/ListadoCategorias/CodigoCategoria")
+        ReqPensiones = Nav.Select("/BelreMex_BusquedaFecha/ListadoTiposPension/CodigoTipoPension")
+        ReqCaracteristicas = Nav.Select("/BelreMex_BusquedaFecha/ListadoCaracteristicas/CodigoCaracteristica")
+        ReqTiposAlojamiento = Nav.Select("/BelreMex_BusquedaFecha/ListadoTiposAlojamiento/CodigoTipoAlojamiento")
         OC = Nav.Select("/BelreMex_BusquedaFecha/ListadoOcupacion")
         While OC.MoveNext = True
             CadenaXML += "<ListadoOcupacion>" & OC.Current.InnerXml & "</ListadoOcupacion>"
@@ -312,18 +304,18 @@ Public Class ProcesoBelremex
 
         If CInt(OC1_AdultosTMP) > 0 Or CInt(OC2_AdultosTMP) > 0 Or CInt(OC1_IndividualTMP) > 0 Or CInt(OC2_IndividualTMP) > 0 Then
 
-            While Req1.MoveNext = True
+            While ReqPeticion.MoveNext = True
 
 
-                Me.Usuario = Req1.Current.SelectSingleNode("Usuario").Value
-                Me.Clave = Req1.Current.SelectSingleNode("Clave").Value
-                If Not IsNothing(Req1.Current.SelectSingleNode("UsuarioAgencia")) Then Me.UsuarioAgencia = Req1.Current.SelectSingleNode("UsuarioAgencia").Value
-                If Not IsNothing(Req1.Current.SelectSingleNode("ClaveAgencia")) Then Me.ClaveAgencia = Req1.Current.SelectSingleNode("ClaveAgencia").Value
-                If Not IsNothing(Req1.Current.SelectSingleNode("CodigoDestino")) Then Me.CodigoDestino = Req1.Current.SelectSingleNode("CodigoDestino").Value
-                If Not IsNothing(Req1.Current.SelectSingleNode("TipoCodigo")) Then Me.TipoDestino = Req1.Current.SelectSingleNode("TipoCodigo").Value
-                Me.FechaEntrada = Req1.Current.SelectSingleNode("FechaEntrada").Value
-                Me.FechaSalida = Req1.Current.SelectSingleNode("FechaSalida").Value
-                If Not IsNothing(Req1.Current.SelectSingleNode("Disponibilidad")) Then Me.Disponibilidad = Req1.Current.SelectSingleNode("Disponibilidad").Value
+                Me.Usuario = ReqPeticion.Current.SelectSingleNode("Usuario").Value
+                Me.Clave = ReqPeticion.Current.SelectSingleNode("Clave").Value
+                If Not IsNothing(ReqPeticion.Current.SelectSingleNode("UsuarioAgencia")) Then Me.UsuarioAgencia = ReqPeticion.Current.SelectSingleNode("UsuarioAgencia").Value
+                If Not IsNothing(ReqPeticion.Current.SelectSingleNode("ClaveAgencia")) Then Me.ClaveAgencia = ReqPeticion.Current.SelectSingleNode("ClaveAgencia").Value
+                If Not IsNothing(ReqPeticion.Current.SelectSingleNode("CodigoDestino")) Then Me.CodigoDestino = ReqPeticion.Current.SelectSingleNode("CodigoDestino").Value
+                If Not IsNothing(ReqPeticion.Current.SelectSingleNode("TipoCodigo")) Then Me.TipoDestino = ReqPeticion.Current.SelectSingleNode("TipoCodigo").Value
+                Me.FechaEntrada = ReqPeticion.Current.SelectSingleNode("FechaEntrada").Value
+                Me.FechaSalida = ReqPeticion.Current.SelectSingleNode("FechaSalida").Value
+                If Not IsNothing(ReqPeticion.Current.SelectSingleNode("Disponibilidad")) Then Me.Disponibilidad = ReqPeticion.Current.SelectSingleNode("Disponibilidad").Value
 
                 If Not IsDate(Me.FechaEntrada) Then
                     If Me.FechaEntrada.Length = 8 Then
@@ -345,35 +337,30 @@ Public Class ProcesoBelremex
                     Return False
                 End If
 
-                While Req2.MoveNext
-                    Me.Codigoalojamiento = Req2.Current.Value
-                    Me.Colalojamientos.Add(Me.Codigoalojamiento)
+                While ReqAlojamientos.MoveNext
+                    Me.Colalojamientos.Add(ReqAlojamientos.Current.Value)
                 End While
 
-                While Req3.MoveNext
-                    Me.Categoria = Req3.Current.Value
-                    Me.ColCategorias.Add(Me.Categoria)
+                While ReqCategorias.MoveNext
+                    Me.ColCategorias.Add(ReqCategorias.Current.Value)
                 End While
 
-                While Req4.MoveNext
-                    If Not IsNothing(Req4.Current) Then
-                        Me.CodigoPension = Req4.Current.Value
-                        Me.ColPensiones.Add(Me.CodigoPension)
+                While ReqPensiones.MoveNext
+                    If Not IsNothing(ReqPensiones.Current) Then
+                        Me.ColPensiones.Add(ReqPensiones.Current.Value)
                     End If
 
                 End While
 
-                While Req5.MoveNext
-                    If Not IsNothing(Req5.Current) Then
-                        Me.Caracteristica = Req5.Current.Value
-                        Me.ColCaracteristicas.Add(Me.Caracteristica)
+                While ReqCaracteristicas.MoveNext
+                    If Not IsNothing(ReqCaracteristicas.Current) Then
+                        Me.ColCaracteristicas.Add(ReqCaracteristicas.Current.Value)
                     End If
                 End While
 
-                While Req6.MoveNext
-                    If Not IsNothing(Req6.Current) Then
-                        Me.TipoAlojamiento = Req6.Current.Value
-                        Me.ColTiposAlojamiento.Add(Me.TipoAlojamiento)
+                While ReqTiposAlojamiento.MoveNext
+                    If Not IsNothing(ReqTiposAlojamiento.Current) Then
+                        Me.ColTiposAlojamiento.Add(ReqTiposAlojamiento.Current.Value)
                     End If
                 End While
 
