@@ -149,7 +149,7 @@ Public Class ProcesoBelremex
     ''' </summary>
     ''' <remarks></remarks>
     Private CodigoAgencia As Integer
-    Private Margen As String
+    Private CodigoPrograma As String
     Private ROW As DataRow
     Private Fallo As Errores
     Enum Errores
@@ -238,11 +238,11 @@ Public Class ProcesoBelremex
         OC1_IndividualTMP = OC1_Individual
         OC1_NinosTMP = OC1_Ninos
 
-        If CInt(OC1_Adultos) = "1" Then
-            If CInt(OC1_Ninos) = "0" Then
+        If CInt(OC1_Adultos) = 1 Then
+            If CInt(OC1_Ninos) = 0 Then
                 OC1_IndividualTMP = "1"
                 OC1_AdultosTMP = "0"
-            ElseIf CInt(OC1_Ninos) = "1" Then
+            ElseIf CInt(OC1_Ninos) = 1 Then
                 OC1_AdultosTMP = "2"
                 OC1_IndividualTMP = "0"
                 OC1_NinosTMP = "0"
@@ -253,10 +253,10 @@ Public Class ProcesoBelremex
             End If
 
         Else
-            If CInt(OC1_Adultos) = "3" Then
+            If CInt(OC1_Adultos) = 3 Then
                 OC1_AdultosTMP = "2"
                 OC1_Pax3 = "1"
-            ElseIf CInt(OC1_Adultos) = "4" Then
+            ElseIf CInt(OC1_Adultos) = 4 Then
                 OC1_AdultosTMP = "2"
                 OC1_Pax3 = "1"
                 OC1_Pax4 = "1"
@@ -268,11 +268,11 @@ Public Class ProcesoBelremex
         OC2_NinosTMP = OC2_Ninos
 
 
-        If CInt(OC2_Adultos) = "1" Then
+        If CInt(OC2_Adultos) = 1 Then
             If OC2_Ninos = "0" Then
                 OC2_IndividualTMP = "1"
                 OC2_AdultosTMP = "0"
-            ElseIf CInt(OC2_Ninos) = "1" Then
+            ElseIf CInt(OC2_Ninos) = 1 Then
                 OC2_AdultosTMP = "2"
                 OC2_IndividualTMP = "0"
                 OC2_NinosTMP = "0"
@@ -282,10 +282,10 @@ Public Class ProcesoBelremex
                 OC2_NinosTMP = OC2_Ninos - 1
             End If
         Else
-            If CInt(OC2_Adultos) = "3" Then
+            If CInt(OC2_Adultos) = 3 Then
                 OC2_AdultosTMP = "2"
                 OC2_Pax3 = "1"
-            ElseIf CInt(OC2_Adultos) = "4" Then
+            ElseIf CInt(OC2_Adultos) = 4 Then
                 OC2_AdultosTMP = "2"
                 OC2_Pax3 = "1"
                 OC2_Pax4 = "1"
@@ -475,14 +475,14 @@ Public Class ProcesoBelremex
         If Me.Tipo = "Mayorista" Or Me.Tipo = "" Then
             Me.Conexion.Open()
             If Me.AgenciaFacturar = Me.UsuarioAgencia Or Me.AgenciaFacturar = "" Then
-                Me.Comando = New SqlCommand("select PROGRAMASALOJAMIENTOS.CODIGOPROGRAMA from programasalojamientos inner join programasagencias on programasalojamientos.codigoprograma=programasagencias.codigoprograma where codigoagencia='" & Format(CDbl(Me.CodigoAgencia), "000000") & "'", Me.Conexion)
+                Me.Comando = New SqlCommand("select PROGRAMASALOJAMIENTOS.CODIGOPROGRAMA from programasalojamientos inner join programasagencias on programasalojamientos.codigoprograma=programasagencias.codigoprograma where codigoagencia='" & Format(Me.CodigoAgencia, "000000") & "'", Me.Conexion)
             Else
                 Me.Comando = New SqlCommand("select PROGRAMASALOJAMIENTOS.CODIGOPROGRAMA from programasalojamientos inner join programasagencias on programasalojamientos.codigoprograma=programasagencias.codigoprograma where codigoagencia='" & Format(CDbl(Me.AgenciaFacturar), "000000") & "'", Me.Conexion)
             End If
 
             If Me.Comando.ExecuteScalar IsNot System.DBNull.Value Then
                 If Not IsNothing(Me.Comando.ExecuteScalar) Then
-                    Me.Margen = Me.Comando.ExecuteScalar
+                    Me.CodigoPrograma = Me.Comando.ExecuteScalar
                 End If
             End If
             Me.Conexion.Close()
@@ -493,9 +493,9 @@ Public Class ProcesoBelremex
                                   Me.ColCaracteristicas, Me.ColTiposAlojamiento, _
                                   Me.ColPensiones, Me.FechaEntrada, Me.FechaSalida)
 
-            Me.ConsultaSQL = SQL.GENERACONSULTA(Me.OC1_AdultosTMP, Me.OC1_IndividualTMP, Me.OC1_Pax3, Me.OC1_Pax4, Me.OC1_NinosTMP, Me.OC1_Edad1, Me.OC1_Edad2, Me.OC1_Edad3, Me.OC1_Edad4, "0", "0", Me.Ocupacion, False, Me.Margen, Me.Disponibilidad, Format(CDbl(Me.CodigoAgencia), "000000"))
+            Me.ConsultaSQL = SQL.GENERACONSULTA(Me.OC1_AdultosTMP, Me.OC1_IndividualTMP, Me.OC1_Pax3, Me.OC1_Pax4, Me.OC1_NinosTMP, Me.OC1_Edad1, Me.OC1_Edad2, Me.OC1_Edad3, Me.OC1_Edad4, "0", "0", Me.Ocupacion, False, Me.CodigoPrograma, Me.Disponibilidad, Format(Me.CodigoAgencia, "000000"))
             If Me.Ocupacion = 2 Then
-                Me.ConsultaSQL2 = SQL.GENERACONSULTA(Me.OC2_AdultosTMP, Me.OC2_IndividualTMP, Me.OC2_Pax3, Me.OC2_Pax4, Me.OC2_NinosTMP, Me.OC2_Edad1, Me.OC2_Edad2, Me.OC2_Edad3, Me.OC2_Edad4, "0", "0", Me.Ocupacion, False, Me.Margen, Me.Disponibilidad, Format(CDbl(Me.CodigoAgencia), "000000"))
+                Me.ConsultaSQL2 = SQL.GENERACONSULTA(Me.OC2_AdultosTMP, Me.OC2_IndividualTMP, Me.OC2_Pax3, Me.OC2_Pax4, Me.OC2_NinosTMP, Me.OC2_Edad1, Me.OC2_Edad2, Me.OC2_Edad3, Me.OC2_Edad4, "0", "0", Me.Ocupacion, False, Me.CodigoPrograma, Me.Disponibilidad, Format(Me.CodigoAgencia, "000000"))
             End If
 
             If Me.Ocupacion = 2 Then
@@ -683,7 +683,7 @@ Public Class ProcesoBelremex
 
                     If Me.Tipo <> "Minorista" Then
                         If CDbl(ROW("Coste")) > 0 Then
-                            OBA.Append("<PVPminimo>" & CStr(CDbl(ROW("Coste"))).Replace(",", ".") & "</PVPminimo>")
+                            OBA.Append("<PVPminimo>" & CStr(ROW("Coste")).Replace(",", ".") & "</PVPminimo>")
                         End If
                     End If
 
@@ -835,11 +835,11 @@ Public Class ProcesoBelremex
                             OBA.Append("<CodigoTipoPension><![CDATA[" & ROW("Pension") & "]]></CodigoTipoPension>")
                         End If
 
-                        OBA.Append("<Precio>" & CStr(CDbl(ROW("IMPORTE"))).Replace(",", ".") & "</Precio>")
+                        OBA.Append("<Precio>" & CStr(ROW("IMPORTE")).Replace(",", ".") & "</Precio>")
 
                         If Me.Tipo <> "Minorista" Then
                             If CDbl(ROW("Coste")) > 0 Then
-                                OBA.Append("<PVPminimo>" & CStr(CDbl(ROW("Coste"))).Replace(",", ".") & "</PVPminimo>")
+                                OBA.Append("<PVPminimo>" & CStr(ROW("Coste")).Replace(",", ".") & "</PVPminimo>")
                             End If
                         End If
 
@@ -947,7 +947,7 @@ Public Class ProcesoBelremex
 
                                         If Me.Tipo <> "Minorista" Then
                                             If CDbl(HOT("Coste")) <> 0 Then
-                                                OBA2.Append("<PVPminimo>" & CStr(CDbl(HOT("Coste"))).Replace(",", ".") & "</PVPminimo>")
+                                                OBA2.Append("<PVPminimo>" & CStr(HOT("Coste")).Replace(",", ".") & "</PVPminimo>")
                                             End If
                                         End If
 
@@ -1103,11 +1103,11 @@ Public Class ProcesoBelremex
                                                 OBA2.Append("<CodigoTipoPension><![CDATA[" & HOT("Pension") & "]]></CodigoTipoPension>")
                                             End If
 
-                                            OBA2.Append("<Precio>" & CStr(CDbl(HOT("IMPORTE"))).Replace(",", ".") & "</Precio>")
+                                            OBA2.Append("<Precio>" & CStr(HOT("IMPORTE")).Replace(",", ".") & "</Precio>")
 
                                             If Me.Tipo <> "Minorista" Then
                                                 If CDbl(HOT("Coste")) <> 0 Then
-                                                    OBA2.Append("<PVPminimo>" & CStr(CDbl(HOT("Coste"))).Replace(",", ".") & "</PVPminimo>")
+                                                    OBA2.Append("<PVPminimo>" & CStr(HOT("Coste")).Replace(",", ".") & "</PVPminimo>")
                                                 End If
                                             End If
 
