@@ -10,8 +10,8 @@ Public Class SQLXML
     Private FechaDesde As String
     Private FechaHasta As String
 
-    Public Sub New(ByVal Tip As String, ByVal destino As String, ByVal alojamientos As Collection, ByVal Categorias As Collection, ByVal caracteristicas As Collection, ByVal TiposAlojamientos As Collection, ByVal Pensiones As Collection, Optional ByVal Desde As String = "", Optional ByVal Hasta As String = "")
-        Me.Tipo = Tip
+    Public Sub New(ByVal TipoDestino As String, ByVal destino As String, ByVal alojamientos As Collection, ByVal Categorias As Collection, ByVal caracteristicas As Collection, ByVal TiposAlojamientos As Collection, ByVal Pensiones As Collection, Optional ByVal Desde As String = "", Optional ByVal Hasta As String = "")
+        Me.Tipo = TipoDestino
         Me.Codigodestino = destino
         Me.ColAlojamientos = alojamientos
         Me.ColCategorias = Categorias
@@ -26,8 +26,8 @@ Public Class SQLXML
     Public Function GENERACONSULTA(ByVal Adultos As String, ByVal Individuales As String, ByVal Pax3 As String, ByVal Pax4 As String, ByVal Ninos As String, ByVal Edad1 As String, ByVal Edad2 As String, ByVal Edad3 As String, ByVal Edad4 As String, ByVal N1 As String, ByVal N2 As String, ByVal Habitaciones As String, ByVal SOLOAPTOS As Boolean, ByVal PROGRAMA As String, ByVal Disponibilidad As String, ByVal CodigoAgencia As String) As StringBuilder
         Dim cont1 As Integer
 
-        Dim ArrayTmp() As String
-        Dim ArrayTmp2() As String
+        Dim Edades1() As String
+        Dim Edades2() As String
 
         Dim SQL As New StringBuilder()
 
@@ -131,11 +131,10 @@ Public Class SQLXML
         SQL.Append(" IF @NUM > 0 ")
         SQL.Append(" BEGIN ")
         For cont1 = 0 To DateDiff(DateInterval.Day, CDate(FechaDesde), DateAdd(DateInterval.Day, -1, CDate(FechaHasta)))
-            Dim sintax As String
-            sintax = CStr(DateAdd(DateInterval.Day, cont1, CDate(FechaDesde)))
-            Dim dia As String = Format(CDate(sintax), "dddd").Replace("é", "e").Replace("á", "a")
+            Dim fecha As String
+            fecha = CStr(DateAdd(DateInterval.Day, cont1, CDate(FechaDesde)))
             Dim dia2 As String = Format(CDate(FechaDesde), "dddd").Replace("é", "e").Replace("á", "a")
-            SQL.Append("INSERT INTO @DIA Select D.CODIGOALOJAMIENTO + TIPOHABITACION + PENSION + D.CODIGOPAQUETE + CONVERT(VARCHAR(1),ISNULL(TARIFAESPECIAL,'0')), '" & sintax & "',D.CodigoAlojamiento,D.CODIGOPAQUETE,CONTRATO,Tipohabitacion,Pension,Orden,DISPONIBLE,")
+            SQL.Append("INSERT INTO @DIA Select D.CODIGOALOJAMIENTO + TIPOHABITACION + PENSION + D.CODIGOPAQUETE + CONVERT(VARCHAR(1),ISNULL(TARIFAESPECIAL,'0')), '" & fecha & "',D.CodigoAlojamiento,D.CODIGOPAQUETE,CONTRATO,Tipohabitacion,Pension,Orden,DISPONIBLE,")
             SQL.Append("(SUM(CASE ")
             SQL.Append("   WHEN DESCUENTOVENTAANTICIPADA <>'' AND (DIASANTELACION <= DATEDIFF(DAY,GETDATE(),'" & FechaDesde & "')) AND (FECHALIMITEVA = '' OR CONVERT(DATETIME,FECHALIMITEVA) >= CONVERT(VARCHAR(10),GETDATE(),103)) AND (ESTANCIAMINIMAVA='' OR ESTANCIAMINIMAVA <= DATEDIFF(DAY,'" & FechaDesde & "','" & FechaHasta & "')) AND (ESTANCIAMAXIMAVA='' OR ESTANCIAMAXIMAVA = '0' OR ESTANCIAMAXIMAVA >= DATEDIFF(DAY,'" & FechaDesde & "','" & FechaHasta & "')) AND ((MESOSEMANAVA='TRUE' AND " & dia2 & "VA='TRUE') OR (MESOSEMANAVA='FALSE' AND (DIA1VA='" & CDate(FechaDesde).Day & "' OR DIA2VA='" & CDate(FechaDesde).Day & "' OR DIA3VA='" & CDate(FechaDesde).Day & "' OR DIA4VA='" & CDate(FechaDesde).Day & "' OR DIA5VA='" & CDate(FechaDesde).Day & "' OR DIA6VA='" & CDate(FechaDesde).Day & "'))) THEN ")
             SQL.Append(" " & vbTab & " CASE ")
@@ -304,16 +303,16 @@ Public Class SQLXML
                 Next
                 SQL.Append(") ")
             End If
-            SQL.Append(" AND FECHA='" & sintax & "' ")
+            SQL.Append(" AND FECHA='" & fecha & "' ")
             SQL.Append(" AND DISPONIBLE='TRUE' ")
-            Dim tt As Integer
+            Dim personas As Integer
             SQL.Append(" AND ((MINIMOPAX >= ")
             If CDbl(Adultos & Pax3 & Pax4 & Individuales & Ninos) Mod CDbl(Habitaciones) > 0 Then
-                tt = CInt(Adultos) + CInt(Pax3) + CInt(Pax4) + CInt(Individuales) + CInt(Ninos)
+                personas = CInt(Adultos) + CInt(Pax3) + CInt(Pax4) + CInt(Individuales) + CInt(Ninos)
             Else
-                tt = CInt(Adultos) + CInt(Pax3) + CInt(Pax4) + CInt(Individuales) + CInt(Ninos)
+                personas = CInt(Adultos) + CInt(Pax3) + CInt(Pax4) + CInt(Individuales) + CInt(Ninos)
             End If
-            SQL.Append(tt & " AND TIPOA='TRUE') OR TIPOA='FALSE') ")
+            SQL.Append(personas & " AND TIPOA='TRUE') OR TIPOA='FALSE') ")
             If CInt(Individuales) > 0 Then SQL.Append(" AND ((PERMITEIND='TRUE' and TIPOA='FALSE') OR TIPOA='TRUE') ")
             If CInt(Pax3) > 0 Or CInt(Ninos) > 0 Then SQL.Append(" AND ((PERMITETRI='TRUE' AND TIPOA='FALSE') OR TIPOA='TRUE')")
             If CInt(Individuales) + CInt(Adultos) + CInt(Pax3) + CInt(Pax4) + CInt(Ninos) = 4 Then SQL.Append(" AND ((PERMITECUAD='TRUE' AND TIPOA='FALSE') OR TIPOA='TRUE')")
@@ -390,16 +389,16 @@ Public Class SQLXML
         SQL.Append("DELETE D FROM @DIA AS D INNER JOIN @BORRAREXTRA AS B ON D.ID=B.ID AND D.PENSIONEXTRA=B.EXTRA WHERE D.NOCHEEXTRA='TRUE' ")
         SQL.Append(vbCrLf)
         SQL.Append("INSERT INTO @SERVICIOS SELECT SERVICIOPAQUETE.CODIGOPAQUETE,SUM(((CONVERT(FLOAT,REPLACE(IMPORTEPAX,',','.')) * CONVERT(FLOAT,REPLACE(NUMEROAPLICACIONES,',','.'))) * " & CInt(Individuales) + CInt(Adultos) + CInt(Pax3) + CInt(Pax4) & ")) ")
-        ArrayTmp = Edad1.Split(Chr(&H7C))
-        ArrayTmp2 = Edad2.Split(Chr(&H7C))
+        Edades1 = Edad1.Split("|"c)
+        Edades2 = Edad2.Split("|"c)
         If Ninos > 0 Then
             If Edad1 <> "" Then
-                For Each Edad As String In ArrayTmp
+                For Each Edad As String In Edades1
                     If Edad <> "" Then SQL.Append(" + SUM(((CONVERT(FLOAT,REPLACE(" & ColumnaSQL("IMPORTEN" & Edad.Replace("|", "")) & ",',','.')) * CONVERT(FLOAT,REPLACE(NUMEROAPLICACIONES,',','.'))) * 1)) ")
                 Next
             End If
             If Edad2 <> "" Then
-                For Each Edad As String In ArrayTmp2
+                For Each Edad As String In Edades2
                     If Edad <> "" Then SQL.Append(" + SUM(((CONVERT(FLOAT,REPLACE(" & ColumnaSQL("IMPORTEN" & Edad.Replace("|", "")) & ",',','.')) * CONVERT(FLOAT,REPLACE(NUMEROAPLICACIONES,',','.'))) * 1)) ")
                 Next
             End If
