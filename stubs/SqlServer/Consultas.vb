@@ -81,7 +81,10 @@ Public Class Consultas
             elegidas = elegidas.Where(Function(f) Columnas.Any(Function(c) destinos(c).Contains(CStr(f(c)), StringComparer.OrdinalIgnoreCase)))
         End If
         Dim personas As Match = Regex.Match(texto, "MINIMOPAX\s*>=\s*(\d+)", RegexOptions.IgnoreCase)
-        If personas.Success Then elegidas = elegidas.Where(Function(f) Not CBool(f("TIPOA")) OrElse (f("MINIMOPAX") IsNot DBNull.Value AndAlso CInt(f("MINIMOPAX")) >= CInt(personas.Groups(1).Value)))
+        If personas.Success Then
+            Dim minimo As Integer = CInt(personas.Groups(1).Value)
+            elegidas = elegidas.Where(Function(f) Not CBool(f("TIPOA")) OrElse (f("MINIMOPAX") IsNot DBNull.Value AndAlso CInt(f("MINIMOPAX")) >= minimo))
+        End If
         Dim resultado As DataTable() = {disponibilidad.Clone(), disponibilidad.Clone()}
         For Each fila As DataRow In elegidas
             resultado(If(CBool(fila("NOCHEEXTRA")), 1, 0)).ImportRow(fila)
